@@ -10,8 +10,6 @@ Imports System.Runtime.InteropServices
 ''' marker "&lt;&lt;no-key&gt;&gt;" in the key list, so any number of unkeyed items can coexist.
 ''' </summary>
 <Serializable()>
-<Guid("398140dd-c747-4d04-9257-52c3514ba686")>
-<ClassInterface(ClassInterfaceType.None)>
 <ComClass(Collection.ClassId, Collection.InterfaceId, Collection.EventsId)>
 <Description("Substitute for Microsoft.VisualBasic.Collection that implements a keys property.")>
 Public Class Collection

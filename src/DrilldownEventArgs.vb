@@ -106,8 +106,6 @@ End Class
 ''' <summary>
 ''' One named value for drill-down arguments, with a type name. COM reads it through COMValue.
 ''' </summary>
-<Guid("3A9165BE-299A-4135-9B40-FB3C47300ECF")>
-<ClassInterface(ClassInterfaceType.None)>
 <ComClass(DrillDownDataValues.ClassId, DrillDownDataValues.InterfaceId, DrillDownDataValues.EventsId)>
 <Description("Object that represents a grid column for drill down event arguments")>
 Public Class DrillDownDataValues

@@ -455,7 +455,7 @@ Public Class InteropAnalyticsControl
                         _url = _url + "?Subject=" + p_Subject
                     End If
                 End If
-                _url = _url + "&ReadOnly=" + p_VisReadOnly.ToString + "&ShowToolbar=" + p_ShowToolbar.ToString + "&ShowTools=" + p_ShowTools.ToString + "&ShowToolToggle=" + p_ShowToolToggle.ToString
+                _url = _url + If(_url.Contains("?"), "&", "?") + "ReadOnly=" + p_VisReadOnly.ToString + "&ShowToolbar=" + p_ShowToolbar.ToString + "&ShowTools=" + p_ShowTools.ToString + "&ShowToolToggle=" + p_ShowToolToggle.ToString
             Case ContentTypeEnum.Insights
                 _url = _url + "/insights"
                 If Not String.IsNullOrWhiteSpace(p_Subject) Then
