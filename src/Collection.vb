@@ -275,6 +275,7 @@ Public Class Collection
     ''' </summary>
     Public Overrides Function Equals(obj As Object) As Boolean
         SyncLock Me
+            If obj Is Nothing Then Return False
             If obj.GetType.ToString = GetType(Microsoft.VisualBasic.Collection).ToString Then
                 Dim c As New Collection
                 c.BuildFromVBCollection(obj)
@@ -301,11 +302,15 @@ Public Class Collection
 
     Public Overrides Function GetHashCode() As Integer
         SyncLock Me
-            Dim hash1 As Integer = Me.Keys.GetHashCode
-            Dim hash2 As Integer = Me.Objects.GetHashCode
-            ' (hash1 << 5) + hash1 is hash1 * 33, which is then XORed with hash2. Example:
-            ' hash1 = 2 and hash2 = 3 give 66 Xor 3 = 65.
-            Return ((hash1 << 5) + hash1) Xor hash2
+            ' Built from the keys and objects that Equals compares, so equal collections hash alike.
+            Dim hash1 As Integer = String.Join(vbNullChar, Me.Keys).GetHashCode
+            Dim hash2 As Integer = 0
+            For Each entry In Me.Objects
+                If entry IsNot Nothing Then hash2 = hash2 Xor entry.GetHashCode
+            Next
+            ' (hash1 << 5) Xor hash1 mixes hash1 without the overflow that + can raise, and is then
+            ' XORed with hash2. Example: hash1 = 2 and hash2 = 3 give 66 Xor 3 = 65.
+            Return ((hash1 << 5) Xor hash1) Xor hash2
         End SyncLock
     End Function
 

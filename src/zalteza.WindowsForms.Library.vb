@@ -423,13 +423,13 @@ Public Class InteropAnalyticsControl
             Case ContentTypeEnum.AIChat
                 _url = _url + "/copilot"
                 If Not String.IsNullOrWhiteSpace(p_Subject) Then
-                    _url = _url + "?Subject=" + p_Subject
+                    _url = _url + "?Subject=" + System.Net.WebUtility.UrlEncode(p_Subject)
                 End If
                 If Not String.IsNullOrWhiteSpace(p_Question) Then
                     ' The question is appended with "&" after "?Subject=", so it requires a
                     ' subject.
                     If Not String.IsNullOrWhiteSpace(p_Subject) Then
-                        _url = _url + "&Question=" + p_Question
+                        _url = _url + "&Question=" + System.Net.WebUtility.UrlEncode(p_Question)
                     Else
                         MessageBox.Show("You can't set a question without setting a subject")
                         Return
@@ -449,17 +449,17 @@ Public Class InteropAnalyticsControl
             Case ContentTypeEnum.Visualisation
                 _url = _url + "/vis"
                 If Not String.IsNullOrWhiteSpace(p_ID) Then
-                    _url = _url + "?ID=" + p_ID + "&ReadOnly=" + p_VisReadOnly.ToString + "&ShowToolbar=" + p_ShowToolbar.ToString
+                    _url = _url + "?ID=" + p_ID
                 Else
                     If Not String.IsNullOrWhiteSpace(p_Subject) Then
-                        _url = _url + "?Subject=" + p_Subject
+                        _url = _url + "?Subject=" + System.Net.WebUtility.UrlEncode(p_Subject)
                     End If
                 End If
                 _url = _url + If(_url.Contains("?"), "&", "?") + "ReadOnly=" + p_VisReadOnly.ToString + "&ShowToolbar=" + p_ShowToolbar.ToString + "&ShowTools=" + p_ShowTools.ToString + "&ShowToolToggle=" + p_ShowToolToggle.ToString
             Case ContentTypeEnum.Insights
                 _url = _url + "/insights"
                 If Not String.IsNullOrWhiteSpace(p_Subject) Then
-                    _url = _url + "?Subject=" + p_Subject
+                    _url = _url + "?Subject=" + System.Net.WebUtility.UrlEncode(p_Subject)
                 End If
             Case ContentTypeEnum.InsightVisualisation
                 ' InsightChartID follows the same Base64 JSON form, with InsightID, Signature,
@@ -469,7 +469,7 @@ Public Class InteropAnalyticsControl
                 Dim _signature As String = _insightParams.Item("Signature")
                 Dim _subject As String = _insightParams.Item("Subject")
                 Dim _question As String = _insightParams.Item("Question")
-                _url = _url + "/vis?InsightID=" + _insightId + "&InsightSignature=" + _signature + "&Subject=" + _subject + "&Question=" + _question + "&ReadOnly=" + p_VisReadOnly.ToString + "&ShowToolbar=" + p_ShowToolbar.ToString + "&ShowTools=" + p_ShowTools.ToString + "&ShowToolToggle=" + p_ShowToolToggle.ToString
+                _url = _url + "/vis?InsightID=" + _insightId + "&InsightSignature=" + _signature + "&Subject=" + System.Net.WebUtility.UrlEncode(_subject) + "&Question=" + System.Net.WebUtility.UrlEncode(_question) + "&ReadOnly=" + p_VisReadOnly.ToString + "&ShowToolbar=" + p_ShowToolbar.ToString + "&ShowTools=" + p_ShowTools.ToString + "&ShowToolToggle=" + p_ShowToolToggle.ToString
         End Select
 
         ' The default environment is created only when Load has not already created one.
@@ -490,7 +490,7 @@ Public Class InteropAnalyticsControl
         Dim _dataFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "zalteza", System.Reflection.Assembly.GetExecutingAssembly.GetName.Name)
         ' A browser folder of Nothing selects the installed WebView2 runtime, and options of
         ' Nothing keep the defaults.
-        _environment = CoreWebView2Environment.CreateAsync(Nothing, _dataFolder, _environmentOptions).Result
+        _environment = Await CoreWebView2Environment.CreateAsync(Nothing, _dataFolder, _environmentOptions)
         Await Me.WebView21.EnsureCoreWebView2Async(_environment)
     End Sub
 

@@ -65,6 +65,7 @@ Public Class CollectionTests
         Assert.Equal({"a", "b", "c", "<<no-key>>"}, back.Keys)
         Assert.True(items.Equals(back))
         Assert.True(items.Equals(classic))
+        Assert.False(items.Equals(Nothing))
         back.Remove(4)
         Assert.False(items.Equals(back))
     End Sub

@@ -44,7 +44,8 @@ Public Class ControlTests
     <InlineData(InteropAnalyticsControl.ContentTypeEnum.Full, "zalteza.com", Nothing, Nothing, "https://acme.zalteza.com/")>
     <InlineData(InteropAnalyticsControl.ContentTypeEnum.Dashboard, "localhost:8080", Nothing, Nothing, "http://localhost:8080/")>
     <InlineData(InteropAnalyticsControl.ContentTypeEnum.AIChat, "localhost:8080", Nothing, "Sales", "http://localhost:8080/copilot?Subject=Sales&Question=Why")>
-    <InlineData(InteropAnalyticsControl.ContentTypeEnum.Visualisation, "localhost:8080", "3", Nothing, "http://localhost:8080/vis?ID=3&ReadOnly=True&ShowToolbar=False&ReadOnly=True&ShowToolbar=False&ShowTools=False&ShowToolToggle=False")>
+    <InlineData(InteropAnalyticsControl.ContentTypeEnum.AIChat, "localhost:8080", Nothing, "R&D #2", "http://localhost:8080/copilot?Subject=R%26D+%232&Question=Why")>
+    <InlineData(InteropAnalyticsControl.ContentTypeEnum.Visualisation, "localhost:8080", "3", Nothing, "http://localhost:8080/vis?ID=3&ReadOnly=True&ShowToolbar=False&ShowTools=False&ShowToolToggle=False")>
     <InlineData(InteropAnalyticsControl.ContentTypeEnum.Visualisation, "localhost:8080", Nothing, "Sales", "http://localhost:8080/vis?Subject=Sales&ReadOnly=True&ShowToolbar=False&ShowTools=False&ShowToolToggle=False")>
     <InlineData(InteropAnalyticsControl.ContentTypeEnum.Visualisation, "localhost:8080", Nothing, Nothing, "http://localhost:8080/vis?ReadOnly=True&ShowToolbar=False&ShowTools=False&ShowToolToggle=False")>
     <InlineData(InteropAnalyticsControl.ContentTypeEnum.Insights, "localhost:8080", Nothing, "Sales", "http://localhost:8080/insights?Subject=Sales")>
@@ -126,10 +127,10 @@ Public Class ControlTests
         Dim view As New InteropAnalyticsControl With {.Server = "localhost:8080"}
         Dim insight As InsightsEventArgs = Nothing
         AddHandler view.InsightOpened, Sub(sender, e) insight = e
-        Assert.Equal("false", view.InsightsHandler("{""Subject"":""Sales"",""ID"":""5"",""Signature"":""abc"",""Question"":""Why""}"))
+        Assert.Equal("false", view.InsightsHandler("{""Subject"":""Sales"",""ID"":""5"",""Signature"":""abc"",""Question"":""Why & how""}"))
         view.InsightChartID = insight.InsightChartID
         view.ContentType = InteropAnalyticsControl.ContentTypeEnum.InsightVisualisation
-        Assert.Equal("http://localhost:8080/vis?InsightID=5&InsightSignature=abc&Subject=Sales&Question=Why&ReadOnly=False&ShowToolbar=False&ShowTools=False&ShowToolToggle=False", Address(view))
+        Assert.Equal("http://localhost:8080/vis?InsightID=5&InsightSignature=abc&Subject=Sales&Question=Why+%26+how&ReadOnly=False&ShowToolbar=False&ShowTools=False&ShowToolToggle=False", Address(view))
     End Sub
 
     ''' <summary>

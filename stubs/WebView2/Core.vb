@@ -27,11 +27,13 @@ Namespace Microsoft.Web.WebView2.Core
 
     Public Class CoreWebView2Environment
         ''' <summary>
-        ''' Creates the user data folder, where the browser would keep its profile.
+        ''' Creates the user data folder, where the browser would keep its profile. Like the runtime,
+        ''' it completes through the calling thread's message loop.
         ''' </summary>
-        Public Shared Function CreateAsync(Optional browserExecutableFolder As String = Nothing, Optional userDataFolder As String = Nothing, Optional options As CoreWebView2EnvironmentOptions = Nothing) As Task(Of CoreWebView2Environment)
+        Public Shared Async Function CreateAsync(Optional browserExecutableFolder As String = Nothing, Optional userDataFolder As String = Nothing, Optional options As CoreWebView2EnvironmentOptions = Nothing) As Task(Of CoreWebView2Environment)
             IO.Directory.CreateDirectory(userDataFolder)
-            Return Task.FromResult(New CoreWebView2Environment)
+            Await Task.Yield()
+            Return New CoreWebView2Environment
         End Function
     End Class
 
