@@ -331,11 +331,11 @@ Public Class InteropAnalyticsControl
     ''' {"key":"Region","value":"West"} gives Name "Region" and Value "West".
     ''' </summary>
     Function DrilldownHandler(ByVal DrillDownEventArgsObject As String) As String
-        Dim o2 As zalteza.WindowsForms.Library.DrilldownEvent
-        o2 = New JavaScriptSerializer().Deserialize(Of zalteza.WindowsForms.Library.DrilldownEvent)(DrillDownEventArgsObject)
+        Dim drilldown As zalteza.WindowsForms.Library.DrilldownEvent
+        drilldown = New JavaScriptSerializer().Deserialize(Of zalteza.WindowsForms.Library.DrilldownEvent)(DrillDownEventArgsObject)
 
-        Dim clc As New Collection
-        For Each value As Dictionary(Of String, String) In o2.DataValues
+        Dim dataValues As New Collection
+        For Each value As Dictionary(Of String, String) In drilldown.DataValues
             Dim k As String = String.Empty
             Dim v As String = String.Empty
             For Each keyvalue In value
@@ -346,17 +346,17 @@ Public Class InteropAnalyticsControl
                     v = keyvalue.Value
                 End If
             Next
-            Dim ov As New zalteza.WindowsForms.Library.DrillDownDataValues
-            ov.Name = k
-            ov.Value = v
-            clc.Add(ov)
+            Dim dataValue As New zalteza.WindowsForms.Library.DrillDownDataValues
+            dataValue.Name = k
+            dataValue.Value = v
+            dataValues.Add(dataValue)
         Next
-        Dim e2 = New zalteza.WindowsForms.Library.DrillDownEventArgs(o2.Subject, o2.Name, o2.User, clc)
-        RaiseEvent Drilldown(Me, e2)
+        Dim e = New zalteza.WindowsForms.Library.DrillDownEventArgs(drilldown.Subject, drilldown.Name, drilldown.User, dataValues)
+        RaiseEvent Drilldown(Me, e)
 
         ' The event is raised synchronously, so Cancel holds what the host handlers set. The
         ' script receives the lowercase text "true" or "false".
-        Return e2.Cancel.ToString.ToLowerInvariant
+        Return e.Cancel.ToString.ToLowerInvariant
     End Function
 
     ''' <summary>
@@ -365,31 +365,31 @@ Public Class InteropAnalyticsControl
     ''' "showcharts" raises nothing and returns False.
     ''' </summary>
     Function CopilotHandler(ByVal AIChatEventObject As String)
-        Dim o2 As zalteza.WindowsForms.Library.AIChatEvent
-        o2 = New JavaScriptSerializer().Deserialize(Of zalteza.WindowsForms.Library.AIChatEvent)(AIChatEventObject)
+        Dim chatEvent As zalteza.WindowsForms.Library.AIChatEvent
+        chatEvent = New JavaScriptSerializer().Deserialize(Of zalteza.WindowsForms.Library.AIChatEvent)(AIChatEventObject)
         Dim cancel As Boolean = False
-        Select Case o2.EventName.ToLowerInvariant
+        Select Case chatEvent.EventName.ToLowerInvariant
             Case "answer"
                 ' Subject and question come from this control's properties, not from the incoming
                 ' event.
-                Dim e1 As New zalteza.WindowsForms.Library.AIChatMessageEventArgs(p_Subject, p_Question, o2.AIChatMessage)
-                RaiseEvent AIChatMessage(Me, e1)
-                cancel = e1.Cancel
+                Dim messageArgs As New zalteza.WindowsForms.Library.AIChatMessageEventArgs(p_Subject, p_Question, chatEvent.AIChatMessage)
+                RaiseEvent AIChatMessage(Me, messageArgs)
+                cancel = messageArgs.Cancel
             Case "showcharts"
-                Dim e2 As New zalteza.WindowsForms.Library.AIChatShowChartEventArgs(p_Subject, p_Question, o2.ChatSessionId.ToString, o2.AIChatMessage.Sequence, o2.DashboardObjectIDs)
-                RaiseEvent AIChatShowCharts(Me, e2)
-                cancel = e2.Cancel
+                Dim chartArgs As New zalteza.WindowsForms.Library.AIChatShowChartEventArgs(p_Subject, p_Question, chatEvent.ChatSessionId.ToString, chatEvent.AIChatMessage.Sequence, chatEvent.DashboardObjectIDs)
+                RaiseEvent AIChatShowCharts(Me, chartArgs)
+                cancel = chartArgs.Cancel
         End Select
         Return cancel
     End Function
 
     Function InsightsHandler(ByVal InsightsEventObject As String)
-        Dim o2 As zalteza.WindowsForms.Library.InsightsEvent
-        o2 = New JavaScriptSerializer().Deserialize(Of zalteza.WindowsForms.Library.InsightsEvent)(InsightsEventObject)
+        Dim insight As zalteza.WindowsForms.Library.InsightsEvent
+        insight = New JavaScriptSerializer().Deserialize(Of zalteza.WindowsForms.Library.InsightsEvent)(InsightsEventObject)
 
         ' This works like DrilldownHandler, and the host's Cancel goes back to the script as
         ' "true" or "false".
-        Dim e As New InsightsEventArgs(o2.Subject, o2.ID, o2.Signature, o2.Question)
+        Dim e As New InsightsEventArgs(insight.Subject, insight.ID, insight.Signature, insight.Question)
         RaiseEvent InsightOpened(Me, e)
         Return e.Cancel.ToString.ToLowerInvariant
     End Function
