@@ -71,7 +71,7 @@ Public Class InteropAnalyticsControl
 #Region "ActiveX control recreation support code"
     Public Event Click()
     Public Event DblClick()
-    Private Sub InteropUserControl_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Click
+    Private Sub InteropAnalyticsControl_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Click
         RaiseEvent Click()
     End Sub
     Public Shadows Property Visible As Boolean
@@ -157,7 +157,7 @@ Public Class InteropAnalyticsControl
     Protected Overrides Sub OnKeyDown(ByVal e As System.Windows.Forms.KeyEventArgs)
         MyBase.OnKeyDown(e)
     End Sub
-    Private Sub InteropUserControl_ControlAdded(ByVal sender As Object, ByVal e As System.Windows.Forms.ControlEventArgs) Handles Me.ControlAdded
+    Private Sub InteropAnalyticsControl_ControlAdded(ByVal sender As Object, ByVal e As System.Windows.Forms.ControlEventArgs) Handles Me.ControlAdded
         ' We need to handle the Validating event when sub controls are added/loaded/created
         ActiveXControlHelpers.WireUpHandlers(e.Control, AddressOf ValidationHandler)
     End Sub
@@ -482,7 +482,7 @@ Public Class InteropAnalyticsControl
         WebView21.Source = New Uri(_url)
     End Function
 
-    Private Async Sub AnalyticsControl_Load(_sender As Object, _eventArgs As EventArgs) Handles MyBase.Load
+    Private Async Sub InteropAnalyticsControl_Load(_sender As Object, _eventArgs As EventArgs) Handles MyBase.Load
         Dim _environmentOptions As CoreWebView2EnvironmentOptions = Nothing
         Dim _environment As CoreWebView2Environment = Nothing
         ' Browser data goes to a folder under LocalApplicationData\zalteza named after this
