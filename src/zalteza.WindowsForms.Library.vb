@@ -483,14 +483,12 @@ Public Class InteropAnalyticsControl
     End Function
 
     Private Async Sub InteropAnalyticsControl_Load(_sender As Object, _eventArgs As EventArgs) Handles MyBase.Load
-        Dim _environmentOptions As CoreWebView2EnvironmentOptions = Nothing
-        Dim _environment As CoreWebView2Environment = Nothing
         ' Browser data goes to a folder under LocalApplicationData\zalteza named after this
         ' assembly, so it does not depend on the host executable's folder.
         Dim _dataFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "zalteza", System.Reflection.Assembly.GetExecutingAssembly.GetName.Name)
         ' A browser folder of Nothing selects the installed WebView2 runtime, and options of
         ' Nothing keep the defaults.
-        _environment = Await CoreWebView2Environment.CreateAsync(Nothing, _dataFolder, _environmentOptions)
+        Dim _environment = Await CoreWebView2Environment.CreateAsync(Nothing, _dataFolder, Nothing)
         Await Me.WebView21.EnsureCoreWebView2Async(_environment)
     End Sub
 
