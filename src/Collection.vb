@@ -202,12 +202,12 @@ Public Class Collection
             ' lands directly ahead of it. For example, keys a,b,c with Before:="b" give
             ' a,new,b,c.
             If Before IsNot Nothing Then
-                Dim ii As Integer = 0
+                Dim position As Integer = 0
                 If Before.GetType.ToString = GetType(String).ToString Then
                     For i = 0 To Keys.Count - 1
                         Try
                             If Keys(i) = Before.ToLower Then
-                                ii = i
+                                position = i
                                 Exit For
                             End If
                         Catch ex As Exception
@@ -215,19 +215,19 @@ Public Class Collection
                         End Try
                     Next
                 Else
-                    ii = Before
+                    position = Before
                 End If
-                Keys.Insert(ii, Key)
-                p_Objects.Insert(ii, Item)
+                Keys.Insert(position, Key)
+                p_Objects.Insert(position, Item)
             ElseIf After IsNot Nothing Then
-                Dim ii As Integer = 0
+                Dim position As Integer = 0
                 If After.GetType.ToString = GetType(String).ToString Then
                     For i = 0 To Keys.Count - 1
                         Try
                             If Keys(i) = After.ToLower Then
                                 ' The item goes one past the matched key: keys a,b,c with
                                 ' After:="b" give a,b,new,c.
-                                ii = i + 1
+                                position = i + 1
                                 Exit For
                             End If
                         Catch ex As Exception
@@ -237,10 +237,10 @@ Public Class Collection
                 Else
                     ' A numeric After is zero-based too: After:=0 inserts at position 1, right
                     ' behind the first item.
-                    ii = After + 1
+                    position = After + 1
                 End If
-                Keys.Insert(ii, Key)
-                p_Objects.Insert(ii, Item)
+                Keys.Insert(position, Key)
+                p_Objects.Insert(position, Item)
             Else
                 Keys.Add(Key)
                 p_Objects.Add(Item)
@@ -418,28 +418,28 @@ Public Class Collection
     ''' no key, or whose key cannot be read, gets "&lt;&lt;no-key&gt;&gt; " plus its one-based
     ''' position.
     ''' </summary>
-    Private Shared Function CollectionKeys(ByVal [collection] As Microsoft.VisualBasic.Collection) As String()
+    Private Shared Function CollectionKeys(ByVal collection As Microsoft.VisualBasic.Collection) As String()
         Dim flags As BindingFlags = (BindingFlags.NonPublic Or BindingFlags.Instance)
-        Dim items = [collection].GetType.GetMethod("InternalItemsList", flags).Invoke([collection], Nothing)
+        Dim items = collection.GetType.GetMethod("InternalItemsList", flags).Invoke(collection, Nothing)
         Dim keys() As String = Nothing
-        If Not [collection] Is Nothing Then
-            ReDim Preserve keys([collection].Count - 1)
-            For i As Integer = 1 To [collection].Count
-                Dim KeyIdx As String = Nothing
+        If Not collection Is Nothing Then
+            ReDim Preserve keys(collection.Count - 1)
+            For i As Integer = 1 To collection.Count
+                Dim key As String = Nothing
                 If items IsNot Nothing Then
-                    ' A failed read leaves KeyIdx as Nothing, so the item gets the placeholder
+                    ' A failed read leaves key as Nothing, so the item gets the placeholder
                     ' below.
                     Try
                         Dim item = items.GetType.GetProperty("Item", flags).GetValue(items, New Object() {i - 1})
-                        KeyIdx = item.GetType.GetField("m_Key", flags).GetValue(item)
+                        key = item.GetType.GetField("m_Key", flags).GetValue(item)
                     Catch ex As Exception
 
                     End Try
                 End If
-                If KeyIdx Is Nothing Then
-                    KeyIdx = "<<no-key>> " & i.ToString
+                If key Is Nothing Then
+                    key = "<<no-key>> " & i.ToString
                 End If
-                keys(i - 1) = KeyIdx
+                keys(i - 1) = key
             Next
         End If
         Return keys
