@@ -296,7 +296,7 @@ Public Class Collection
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
         SyncLock Me
             If p_Objects Is Nothing Then p_Objects = New List(Of Object)
-            Return DirectCast(p_Objects.GetEnumerator, System.Collections.IEnumerator)
+            Return p_Objects.GetEnumerator
         End SyncLock
     End Function
 
