@@ -1,5 +1,5 @@
 ''' <summary>
-''' The control's jobs, run the way a host and the page's script run them. The tests of this class
+''' What the control does, run the way a host and the page's script run it. The tests of this class
 ''' run one after another, since MessagesShown closes every open form.
 ''' </summary>
 Public Class ControlTests
